@@ -485,7 +485,7 @@ Friend NotInheritable Class Inflate
 
             _totalWritten += count
             If count >= _windowSize Then
-                System.Array.Copy(data, offset, _buffer, 0, _windowSize)
+                System.Array.Copy(data, offset + count - _windowSize, _buffer, 0, _windowSize)
                 _position = 0
                 Return
             End If

@@ -14,4 +14,24 @@ Public Class InflateTests
     Public Sub DecompressesStoredFixedAndDynamicBlocks()
         Assert.Equal(MixedText, System.Text.Encoding.ASCII.GetString(Decompress(MixedBlocks)))
     End Sub
+
+    <Fact>
+    Public Sub ReadLargerThanWindowKeepsTheLastStoredBytes()
+        ' A 40000-byte stored block, then a last fixed block with one match of 258 bytes at
+        ' distance 30000 (venc.py s:40000,f).
+        Dim data(39999) As Byte
+        Call New Random(5).NextBytes(data)
+        Dim length As Integer = data.Length Xor 12175
+        Dim stream As New System.IO.MemoryStream()
+        stream.Write({2, CByte(length And 255), CByte(length >> 8)}, 0, 3)
+        stream.Write(data, 0, data.Length)
+        stream.Write({59, 122, 95, 42, 0}, 0, 5)
+        stream.Position = 0
+
+        Dim buffer(69999) As Byte
+        Dim inflater As New Inflate.InflateStream(stream)
+        Assert.Equal(40258, inflater.Read(buffer, 0, buffer.Length))
+        Assert.Equal(data, buffer.Take(40000).ToArray())
+        Assert.Equal(data.Skip(10000).Take(258).ToArray(), buffer.Skip(40000).Take(258).ToArray())
+    End Sub
 End Class
