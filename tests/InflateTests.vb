@@ -1,10 +1,4 @@
 Public Class InflateTests
-    Private Shared Function Decompress(ByVal data As Byte()) As Byte()
-        Dim output As New System.IO.MemoryStream()
-        Inflate.Decompress(New System.IO.MemoryStream(data), output)
-        Return output.ToArray()
-    End Function
-
     ' A stored, a fixed and a dynamic block (venc.py sfd); matches in the last two reach back
     ' into the blocks before them, a match overlaps itself ("again, " 13 bytes at 7), and the
     ' dynamic block's code lengths repeat (symbol 16).
@@ -13,7 +7,9 @@ Public Class InflateTests
 
     <Fact>
     Public Sub DecompressesStoredFixedAndDynamicBlocks()
-        Assert.Equal(MixedText, System.Text.Encoding.ASCII.GetString(Decompress(MixedBlocks)))
+        Dim output As New System.IO.MemoryStream()
+        Inflate.Decompress(New System.IO.MemoryStream(MixedBlocks), output)
+        Assert.Equal(MixedText, System.Text.Encoding.ASCII.GetString(output.ToArray()))
     End Sub
 
     <Fact>
