@@ -454,9 +454,9 @@ Friend NotInheritable Class Inflate
         End Sub
 
         Friend Sub ReadBytes(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer)
-            Dim read As Integer = _stream.Read(buffer, offset, count)
+            _stream.ReadExactly(buffer, offset, count)
             ' update the total bits read.
-            Position += read << 3
+            Position += count << 3
         End Sub
     End Class
 

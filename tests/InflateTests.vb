@@ -10,7 +10,24 @@ Public Class InflateTests
         Dim output As New System.IO.MemoryStream()
         Inflate.Decompress(New System.IO.MemoryStream(MixedBlocks), output)
         Assert.Equal(MixedText, System.Text.Encoding.ASCII.GetString(output.ToArray()))
+
+        output = New System.IO.MemoryStream()
+        Inflate.Decompress(New OneByteStream(MixedBlocks), output)
+        Assert.Equal(MixedText, System.Text.Encoding.ASCII.GetString(output.ToArray()))
     End Sub
+
+    ' Returns at most one byte a Read, as a network stream may.
+    Private NotInheritable Class OneByteStream
+        Inherits System.IO.MemoryStream
+
+        Public Sub New(ByVal data As Byte())
+            MyBase.New(data)
+        End Sub
+
+        Public Overrides Function Read(ByVal buffer As Byte(), ByVal offset As Integer, ByVal count As Integer) As Integer
+            Return MyBase.Read(buffer, offset, Math.Min(count, 1))
+        End Function
+    End Class
 
     <Fact>
     Public Sub ReadLargerThanWindowKeepsTheLastStoredBytes()
