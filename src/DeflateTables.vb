@@ -1,7 +1,7 @@
 Friend NotInheritable Class DeflateTables
     Friend Shared LiteralLengthCodes As Offset()
     Friend Shared DistanceCodes As Offset()
-    Friend Shared DynamicTrees As CodeTrees
+    Friend Shared FixedTrees As CodeTrees
     Friend Shared ReadOnly CodeLengthOrder As Integer()
     Friend Shared ReadOnly LengthBase As Integer()
     Friend Shared ReadOnly LengthExtraBits As Integer()
@@ -58,7 +58,7 @@ Friend NotInheritable Class DeflateTables
             DistanceCodes(i).Y = 5
         Next
         ' Must run after both fixed tables are filled.
-        DynamicTrees = CreateTreeSet(LiteralLengthCodes, DistanceCodes)
+        FixedTrees = CreateTreeSet(LiteralLengthCodes, DistanceCodes)
     End Sub
 
     ''' <summary>

@@ -170,7 +170,7 @@ Friend NotInheritable Class Inflate
                 _blockDone = True
             ElseIf _blockType = 5 Then
                 _storedRemaining = 0
-                _trees = DeflateTables.DynamicTrees
+                _trees = DeflateTables.FixedTrees
                 _blockDone = False
             ElseIf _blockType = 4 Then
                 Dim literalCodes As Offset()
