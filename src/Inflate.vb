@@ -153,7 +153,6 @@ Friend NotInheritable Class Inflate
         End Function
 
         Private Function ReadBlockHeader() As Boolean
-            Dim length As Integer
             If _lastBlock Then
                 Return False
             End If
@@ -164,8 +163,7 @@ Friend NotInheritable Class Inflate
 
             If _blockType = 1 Then
                 _input.AlignToByte()
-                length = _input.ReadBits(16) Xor 12175
-                _storedRemaining = length
+                _storedRemaining = _input.ReadBits(16) Xor 12175
                 _trees = Nothing
                 _blockDone = True
             ElseIf _blockType = 5 Then
@@ -219,10 +217,8 @@ Friend NotInheritable Class Inflate
                             _window.WriteByte(CByte(symbol))
                             count -= 1
                         ElseIf symbol <= 285 Then
-                            Dim length As Integer = ReadLength(_input, symbol)
-                            Dim distance As Integer = ReadDistance(_input, _trees.Distances)
-                            _distance = distance
-                            _pendingLength = length
+                            _pendingLength = ReadLength(_input, symbol)
+                            _distance = ReadDistance(_input, _trees.Distances)
                             CopyMatch(buffer, offset, count)
                         End If
                     Loop While count > 0
@@ -277,14 +273,11 @@ Friend NotInheritable Class Inflate
         ''' </summary>
         Private Shared Function ReadSymbol(ByVal input As Inflate.BitReader, ByVal node As HuffmanNode) As Integer
             Do While node IsNot Nothing AndAlso Not node.IsLeaf
-                Dim bit As Integer = input.ReadBits(1)
-                Dim nextNode As HuffmanNode
-                If bit > 0 Then
-                    nextNode = node.Right
+                If input.ReadBits(1) > 0 Then
+                    node = node.Right
                 Else
-                    nextNode = node.Left
+                    node = node.Left
                 End If
-                node = nextNode
             Loop
             Return node.Symbol
         End Function
@@ -294,10 +287,9 @@ Friend NotInheritable Class Inflate
         ''' Given a literal/length code, decodes the length of the match.
         ''' </summary>
         Private Shared Function ReadLength(ByVal input As Inflate.BitReader, ByVal symbol As Integer) As Integer
-            Dim code As Integer = symbol
             Dim length As Integer
             Dim extraBits As Integer
-            DeflateTables.GetLengthCode(code, length, extraBits)
+            DeflateTables.GetLengthCode(symbol, length, extraBits)
             If extraBits > 0 Then
                 Return length + input.ReadBits(extraBits)
             End If
@@ -312,15 +304,12 @@ Friend NotInheritable Class Inflate
         Private Shared Function ReadDistance(ByVal input As Inflate.BitReader, ByVal tree As HuffmanNode) As Integer
             Dim distance As Integer
             Dim extraBits As Integer
-            Dim extra As Integer
             Dim code As Integer = ReadSymbol(input, tree)
 
             distance = DeflateTables.DistanceBase(code)
             extraBits = DeflateTables.DistanceExtraBits(code)
             If extraBits > 0 Then
-                Dim bits As Integer = input.ReadBits(extraBits)
-                extra = bits
-                Return distance + extra
+                Return distance + input.ReadBits(extraBits)
             End If
             Return distance
         End Function
@@ -410,8 +399,7 @@ Friend NotInheritable Class Inflate
         ''' Reads the given number of bits
         ''' </summary>
         Friend Function ReadBits(ByVal count As Integer) As Integer
-            Dim newPosition As Long = Position + count
-            Position = newPosition
+            Position += count
 
             Dim needed As Integer = count - (_bitsAvailable - _bitsUsed)
             Do While needed > 0
