@@ -251,7 +251,7 @@ Friend NotInheritable Class Inflate
         Public Function Skip(ByVal count As Integer) As Boolean
             Dim buffer As Byte() = New Byte(1023) {}
             Do While count > 0
-                Dim bytesRead As Integer = Read(buffer, 0, Math.Min(1024, count))
+                Dim bytesRead As Integer = Read(buffer, 0, Math.Min(buffer.Length, count))
 
                 If bytesRead <= 0 Then
                     Exit Do
@@ -263,7 +263,7 @@ Friend NotInheritable Class Inflate
 
         Public Sub Drain()
             Dim buffer As Byte() = New Byte(1023) {}
-            Do While Read(buffer, 0, 1024) > 0
+            Do While Read(buffer, 0, buffer.Length) > 0
             Loop
         End Sub
 
